@@ -17,6 +17,7 @@ Partial Public Class EsriBkgrnd
     Private sVdfFile As String
     Private sGrpFile As String
     Private VD As AxVDProLib5.AxVDPro
+    Private ESRIMap As AxMapControl
 
     Private gbEntireDataset As Boolean
     Private gbExportAllFields As Boolean
