@@ -65,7 +65,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function Search(ByVal filter As SpatialFilter, ByVal recycling As Boolean) As ICursor
     End Interface
 
-    Public Class Feature
+    Friend Class Feature
         Implements IFeature
 
         Private ReadOnly oValues() As Object
