@@ -146,8 +146,8 @@ Partial Public Class EsriBkgrnd
 
             Dim bArcGISDumpOK As Boolean
 
-            ' Nothing entries in the list are skipped. The list itself must be set before export.
-            For Each sLayer As String In sLayerList
+            ' Nothing entries in the list are skipped, and an unset list exports nothing.
+            For Each sLayer As String In If(sLayerList, New String() {})
                 If Not sLayer Is Nothing Then
                     Trace.WriteLine("Layer " & sLayer)
                     ' Every map layer with a matching name is exported, so two layers sharing a
@@ -185,7 +185,8 @@ Partial Public Class EsriBkgrnd
                                     ' Only direct children are searched. Each child goes onto a VD
                                     ' layer named after the child, not the group.
                                     For i As Integer = 0 To cl.Count - 1
-                                        Dim SubLyr As FeatureLayer = CType(cl, ICompositeLayer)(i)
+                                        ' A child that is not a feature layer, such as a nested group, is skipped.
+                                        Dim SubLyr As FeatureLayer = TryCast(CType(cl, ICompositeLayer)(i), FeatureLayer)
 
                                         frtab = TryCast(SubLyr, ITable)
                                         If Not (frtab Is Nothing) Then
@@ -205,6 +206,8 @@ Partial Public Class EsriBkgrnd
             Trace.WriteLine("Exporting " & gsStatusMessage & " (Complete)")
 
         Catch ex As System.Exception
+            ' A failed export goes on to the caller rather than returning a partial count.
+            Throw
         Finally
 
         End Try
@@ -295,6 +298,8 @@ Partial Public Class EsriBkgrnd
 
         End While
         Trace.WriteLine("No of entities created=" & iEntCount.ToString)
+        ' Release the cursor so its database locks and COM resources do not pile up across tiles.
+        If System.Runtime.InteropServices.Marshal.IsComObject(reader) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(reader)
 
         Return (iEntCount)
     End Function
@@ -490,15 +495,17 @@ Partial Public Class EsriBkgrnd
                                     line = VD.ActiveDocument.Entities.AddPolyLine(PolylinePointArray)
                                     line.Flag = VDProLib5.VdConstPlineFlag.VD_PLF_CLOSED
                                     Me.AddXProperties(line, row, xproplist)
-                                    If iComponents = 0 Then
+                                    If CType(pNewGeom, IRing).IsExterior Then
+                                        iCount = pPolygon.InteriorRingCount(CType(pNewGeom, IRing))
                                         line.XProperties.AddXProperty("MPOLY", _
                                            VDProLib5.VdConstXPropType.VD_XPT_STRING, _
-                                           (iHoleCount.ToString))
+                                           (iCount.ToString))
                                     Else
-                                        ' Holes are numbered down to zero. With three holes, rings
-                                        ' 1, 2 and 3 get ISHOLE 2, 1 and 0, while the first ring
-                                        ' gets MPOLY 3.
-                                        iCount = iHoleCount - iComponents
+                                        ' Holes are numbered down to zero after their exterior
+                                        ' ring. With three holes, rings 1, 2 and 3 get ISHOLE 2, 1
+                                        ' and 0, while the first ring gets MPOLY 3. A later exterior
+                                        ' ring gets MPOLY with its own holes and starts again.
+                                        iCount -= 1
                                         line.XProperties.AddXProperty("ISHOLE", _
                                            VDProLib5.VdConstXPropType.VD_XPT_STRING, _
                                            (iCount.ToString))

@@ -52,6 +52,7 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface IRing
         Inherits IGeometry
+        ReadOnly Property IsExterior() As Boolean
     End Interface
 
     ''' <summary>The code reads a bag only through IEnumGeometry.</summary>
@@ -229,7 +230,7 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
 
         ''' <summary>Clockwise rings, whose signed area is negative, are exterior.</summary>
-        Friend ReadOnly Property IsExterior() As Boolean
+        Public ReadOnly Property IsExterior() As Boolean Implements IRing.IsExterior
             Get
                 Dim dArea As Double = 0
                 For i As Integer = 0 To ptList.Count - 2

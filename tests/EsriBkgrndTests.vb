@@ -62,17 +62,20 @@ Public Class EsriBkgrndTests
 
     <Fact>
     Public Sub PolygonWithHolesBecomesClosedRingsNumbered()
-        Dim building As New Polygon(Square(10, 10, 80, True), Square(20, 20, 10, False), Square(50, 50, 10, False))
+        Dim building As New Polygon(Square(10, 10, 80, True), Square(20, 20, 10, False), Square(50, 50, 10, False),
+                                    Square(0, 0, 8, True), Square(2, 2, 2, False))
 
         Assert.Equal(1, Export({"Buildings"}, False, Layer("Buildings", building, {"TOID"}, "2001")))
 
         Assert.Contains("HOLE ENCOUNTERED", statuses)
-        Assert.Equal(3, Drawn.Count)
+        Assert.Equal(5, Drawn.Count)
         Assert.All(Drawn, Sub(fig) Assert.Equal(VdConstPlineFlag.VD_PLF_CLOSED, CType(fig, vdPolyline).Flag))
         Assert.All(Drawn, Sub(fig) Assert.Equal("2001", fig.XProperties("TOID")))
         Assert.Equal("2", Drawn(0).XProperties("MPOLY"))
         Assert.Equal({"1", "0"}, {Drawn(1).XProperties("ISHOLE"), Drawn(2).XProperties("ISHOLE")})
         Assert.Equal({50.0, 50.0}, Drawn(2).Points(0))
+        Assert.Equal({"1", "0"}, {Drawn(3).XProperties("MPOLY"), Drawn(4).XProperties("ISHOLE")})
+        Assert.False(Drawn(3).XProperties.ContainsKey("ISHOLE"))
     End Sub
 
     <Fact>
@@ -113,6 +116,7 @@ Public Class EsriBkgrndTests
     Public Sub GroupLayerExportsEachChildOntoItsOwnLayer()
         Dim base As New GroupLayer("Base")
         base.Add(Layer("Roads", New Point(10, 10), {"TOID"}, "1"))
+        base.Add(New GroupLayer("Nested"))
         base.Add(Layer("Rivers", New Point(20, 20), {"TOID"}, "2"))
 
         Assert.Equal(2, Export({"Base"}, False, base))
@@ -166,6 +170,9 @@ Public Class EsriBkgrndTests
         Assert.Equal(1, Export({Nothing, "Missing", "Trees"}, False, Layer("Trees", New Point(30, 70), {"HEIGHT"}, 12)))
 
         Assert.Empty(Assert.Single(Drawn).XProperties)
+
+        Assert.Throws(Of InvalidCastException)(Function() Export({"Labels"}, False, Layer("Labels", New Polyline(New Path(0, 0, 10, 4)),
+                                                                                      {"TEXT", "TEXTHEIGHT"}, "Mill Lane", "tall")))
     End Sub
 
 End Class
