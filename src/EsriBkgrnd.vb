@@ -179,9 +179,9 @@ Partial Public Class EsriBkgrnd
                             End If
 
                             If Not bArcGISDumpOK Then
-                                Dim fcl As GroupLayer = TryCast(lyr, GroupLayer)
-                                If Not (fcl Is Nothing) Then
-                                    Dim cl As ICompositeLayer = CType(fcl, ICompositeLayer)
+                                Dim grpLyr As GroupLayer = TryCast(lyr, GroupLayer)
+                                If Not (grpLyr Is Nothing) Then
+                                    Dim cl As ICompositeLayer = CType(grpLyr, ICompositeLayer)
                                     ' Only direct children are searched. Each child goes onto a VD
                                     ' layer named after the child, not the group.
                                     For i As Integer = 0 To cl.Count - 1
@@ -335,19 +335,19 @@ Partial Public Class EsriBkgrnd
                 If geom.GeometryType = esriGeometryType.esriGeometryPolygon Then
 
                     Dim pPolygon As IPolygon4 = TryCast(geom, IPolygon4)
-                    Dim Holes As IGeometryBag
+                    Dim pExteriorRingBag As IGeometryBag
 
 
                     ' Only the first exterior ring's interior count picks the hole branch. A
                     ' polygon whose first part has no holes goes to the per-part path further
                     ' down.
-                    Holes = pPolygon.ExteriorRingBag
+                    pExteriorRingBag = pPolygon.ExteriorRingBag
                     Dim bCreatePolygon As Boolean = True
 
                     'Loop through rings
-                    Dim pGeometryCollection As IEnumGeometry = TryCast(Holes, IEnumGeometry)
-                    pGeometryCollection.Reset()
-                    Dim pRing As ESRI.ArcGIS.Geometry.IRing = CType(pGeometryCollection.Next, ESRI.ArcGIS.Geometry.IRing)
+                    Dim pExteriorRings As IEnumGeometry = TryCast(pExteriorRingBag, IEnumGeometry)
+                    pExteriorRings.Reset()
+                    Dim pRing As ESRI.ArcGIS.Geometry.IRing = CType(pExteriorRings.Next, ESRI.ArcGIS.Geometry.IRing)
                     Trace.WriteLine("DonutCount:" & CType(pPolygon.InteriorRingCount(pRing), String))
 
                     If pPolygon.InteriorRingCount(pRing) = 1 And False Then
@@ -454,7 +454,7 @@ Partial Public Class EsriBkgrnd
                             sToid = sToid
                         End If
 
-                        Dim pNewGeom1 As IGeometryCollection = TryCast(pPolygon, IGeometryCollection)
+                        Dim pRingColl As IGeometryCollection = TryCast(pPolygon, IGeometryCollection)
                         Dim iComponents As Integer = 0
                         Dim pt As IPoint
                         Dim ptFirst As IPoint = Nothing
@@ -462,17 +462,17 @@ Partial Public Class EsriBkgrnd
                         Dim iPointIndex As Integer = 0
                         ' Every ring after the first counts here. Each ring, the first included,
                         ' becomes its own closed polyline below.
-                        Dim iHoleCount As Integer = pNewGeom1.GeometryCount - 1
+                        Dim iHoleCount As Integer = pRingColl.GeometryCount - 1
 
 
                         If iHoleCount <> pPolygon.InteriorRingCount(pRing) Then
                             sToid = sToid
                         End If
 
-                        Do Until iComponents >= pNewGeom1.GeometryCount
+                        Do Until iComponents >= pRingColl.GeometryCount
 
 
-                            Dim pNewGeom As IGeometry = pNewGeom1.Geometry(iComponents)
+                            Dim pNewGeom As IGeometry = pRingColl.Geometry(iComponents)
                             Dim pNewColl As IPointCollection = TryCast(pNewGeom, IPointCollection)
 
                             Trace.WriteLine("New:" & CType(pNewColl.PointCount, String))
@@ -529,7 +529,7 @@ Partial Public Class EsriBkgrnd
 
                     ' not a polygon or Polygon ring was not created in above Shapeclean routine
 
-                    Dim iPoints As IPointCollection
+                    Dim pPoints As IPointCollection
                     Dim pt As IPoint
 
                     ' Each part of a polyline, or of a polygon not handled above, becomes a
@@ -538,7 +538,7 @@ Partial Public Class EsriBkgrnd
                     Dim pGeometryCollection As IGeometryCollection = TryCast(geom, IGeometryCollection)
                     If Not (pGeometryCollection Is Nothing) Then
 
-                        Dim _Count As Integer = 0
+                        Dim iPart As Integer = 0
 
 
                         Dim sToid As String = ""
@@ -550,16 +550,16 @@ Partial Public Class EsriBkgrnd
                             bLinesAsPolys = True
                         End If
 
-                        Do Until _Count >= pGeometryCollection.GeometryCount
-                            Dim pGeometry As IGeometry = pGeometryCollection.Geometry(_Count)
-                            iPoints = TryCast(pGeometry, IPointCollection)
+                        Do Until iPart >= pGeometryCollection.GeometryCount
+                            Dim pGeometry As IGeometry = pGeometryCollection.Geometry(iPart)
+                            pPoints = TryCast(pGeometry, IPointCollection)
                             ' Parts of up to 32000 points are copied whole. Larger parts are
                             ' thinned so each polyline stays within the VD limit.
-                            If iPoints.PointCount <= 32000 Then
-                                ReDim PolylinePointArray(iPoints.PointCount - 1)
+                            If pPoints.PointCount <= 32000 Then
+                                ReDim PolylinePointArray(pPoints.PointCount - 1)
                                 Dim j As Integer
-                                For j = 0 To iPoints.PointCount - 1
-                                    pt = iPoints.Point(j)
+                                For j = 0 To pPoints.PointCount - 1
+                                    pt = pPoints.Point(j)
                                     PolylinePointArray(j) = New Object() {pt.X, pt.Y}
                                 Next
                             Else
@@ -570,20 +570,20 @@ Partial Public Class EsriBkgrnd
                                 ' 32000. With 40,000 points the step is 2, giving 20,000 sampled
                                 ' points plus the last point, 20,001 in all. With 70,000 points
                                 ' the step is 3.
-                                While iPoints.PointCount > (isegment * 32000)
+                                While pPoints.PointCount > (isegment * 32000)
                                     isegment += 1
                                 End While
                                 ReDim PolylinePointArray(0)
                                 ' The array always holds one spare slot at its end. Each pass
                                 ' fills that slot and then grows the array by one, so after the
                                 ' loop the spare slot receives the part's real last point.
-                                For j As Integer = 0 To iPoints.PointCount - 1 Step isegment
-                                    pt = iPoints.Point(j)
+                                For j As Integer = 0 To pPoints.PointCount - 1 Step isegment
+                                    pt = pPoints.Point(j)
                                     PolylinePointArray(PolylinePointArray.Length - 1) = New Object() {pt.X, pt.Y}
                                     ReDim Preserve PolylinePointArray(PolylinePointArray.Length)
                                 Next
                                 'Ensure last point is correct
-                                pt = iPoints.Point(iPoints.PointCount - 1)
+                                pt = pPoints.Point(pPoints.PointCount - 1)
                                 PolylinePointArray(PolylinePointArray.Length - 1) = New Object() {pt.X, pt.Y}
 
                             End If
@@ -596,11 +596,11 @@ Partial Public Class EsriBkgrnd
                             If Not (lAttribIndex < 0) Then
                                 'Label creation - add a text entity at the midpoint or start of the curve
 
-                                If iPoints.PointCount > 1 Then
+                                If pPoints.PointCount > 1 Then
                                     ' The anchor is the midpoint of the first segment: points
                                     ' (0,0) and (10,4) give (5,2). A single-point part keeps that
                                     ' point as its anchor.
-                                    PolylinePointArray(0) = New Object() {(iPoints.Point(0).X + iPoints.Point(1).X) / 2, (iPoints.Point(0).Y + iPoints.Point(1).Y) / 2}
+                                    PolylinePointArray(0) = New Object() {(pPoints.Point(0).X + pPoints.Point(1).X) / 2, (pPoints.Point(0).Y + pPoints.Point(1).Y) / 2}
                                 End If
                                 Dim text As vdText = VD.ActiveDocument.Entities.AddText(CType(row.Value(lAttribIndex), String), PolylinePointArray(0), 0.0)
                                 text.HorJustify = VDProLib5.VdConstHorJust.VD_JUST_MIDDLE
@@ -623,7 +623,7 @@ Partial Public Class EsriBkgrnd
                                 ' intersects the tile, so a line spanning adjacent tiles is drawn
                                 ' by the tile holding that vertex. A vertex lying exactly on a
                                 ' shared edge passes for both tiles.
-                                If gbEntireDataset Or testPointInsideRectangle(iPoints.Point(iPoints.PointCount \ 2), tile.LowerLeft.X, tile.LowerLeft.Y, tile.Height, tile.Width) Then
+                                If gbEntireDataset Or testPointInsideRectangle(pPoints.Point(pPoints.PointCount \ 2), tile.LowerLeft.X, tile.LowerLeft.Y, tile.Height, tile.Width) Then
                                     If bLinesAsPolys Then
                                         line = VD.ActiveDocument.Entities.AddPolyLine(PolylinePointArray)
 
@@ -633,7 +633,7 @@ Partial Public Class EsriBkgrnd
 
                                 End If
                             End If
-                            _Count += 1
+                            iPart += 1
                         Loop
                     End If
                 End If
