@@ -181,12 +181,12 @@ Partial Public Class EsriBkgrnd
                             If Not bArcGISDumpOK Then
                                 Dim grpLyr As GroupLayer = TryCast(lyr, GroupLayer)
                                 If Not (grpLyr Is Nothing) Then
-                                    Dim cl As ICompositeLayer = CType(grpLyr, ICompositeLayer)
+                                    Dim cl As ICompositeLayer = grpLyr
                                     ' Only direct children are searched. Each child goes onto a VD
                                     ' layer named after the child, not the group.
                                     For i As Integer = 0 To cl.Count - 1
                                         ' A child that is not a feature layer, such as a nested group, is skipped.
-                                        Dim SubLyr As FeatureLayer = TryCast(CType(cl, ICompositeLayer)(i), FeatureLayer)
+                                        Dim SubLyr As FeatureLayer = TryCast(cl(i), FeatureLayer)
 
                                         frtab = TryCast(SubLyr, ITable)
                                         If Not (frtab Is Nothing) Then
@@ -260,11 +260,9 @@ Partial Public Class EsriBkgrnd
             IRow
 
         Dim iEntCount As Integer = 0
-        Dim line As vdFigure
         Dim feat As IFeature
 
         row = reader.NextRow
-        line = Nothing
         ' Progress is raised at most once every two seconds, so a long layer does not flood the
         ' status handler.
         Dim tShowStatus As DateTime = Now.AddSeconds(2)
@@ -299,7 +297,7 @@ Partial Public Class EsriBkgrnd
         End While
         Trace.WriteLine("No of entities created=" & iEntCount.ToString)
         ' Release the cursor so its database locks and COM resources do not pile up across tiles.
-        If System.Runtime.InteropServices.Marshal.IsComObject(reader) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(reader)
+        If Marshal.IsComObject(reader) Then Marshal.ReleaseComObject(reader)
 
         Return (iEntCount)
     End Function
@@ -347,8 +345,8 @@ Partial Public Class EsriBkgrnd
                     'Loop through rings
                     Dim pExteriorRings As IEnumGeometry = TryCast(pExteriorRingBag, IEnumGeometry)
                     pExteriorRings.Reset()
-                    Dim pRing As ESRI.ArcGIS.Geometry.IRing = CType(pExteriorRings.Next, ESRI.ArcGIS.Geometry.IRing)
-                    Trace.WriteLine("DonutCount:" & CType(pPolygon.InteriorRingCount(pRing), String))
+                    Dim pRing As IRing = CType(pExteriorRings.Next, IRing)
+                    Trace.WriteLine("DonutCount:" & pPolygon.InteriorRingCount(pRing))
 
                     If pPolygon.InteriorRingCount(pRing) = 1 And False Then
                         Dim sToid As String = ""
@@ -365,7 +363,7 @@ Partial Public Class EsriBkgrnd
                         Do Until iComponents >= pGeomColl.GeometryCount
                             Dim pNewGeom As IGeometry = pGeomColl.Geometry(iComponents)
                             Dim pNewColl As IPointCollection = TryCast(pNewGeom, IPointCollection)
-                            Trace.WriteLine("Original:" & CType(pNewColl.PointCount, String))
+                            Trace.WriteLine("Original:" & pNewColl.PointCount)
                             iPoints += pNewColl.PointCount
                             iComponents += 1
                         Loop
@@ -374,7 +372,7 @@ Partial Public Class EsriBkgrnd
                             iPoints = iPoints
                         End If
                         pPolygon.SimplifyEx(False, True, True)
-                        Trace.WriteLine("DonutCountNow:" & CType(pPolygon.InteriorRingCount(pRing), String))
+                        Trace.WriteLine("DonutCountNow:" & pPolygon.InteriorRingCount(pRing))
 
 
                         Dim pGeomColl2 As IGeometryCollection = CType(pPolygon, IGeometryCollection)
@@ -389,7 +387,7 @@ Partial Public Class EsriBkgrnd
                             Dim pNewColl As IPointCollection = TryCast(pNewGeom, IPointCollection)
                             Dim pt As IPoint
 
-                            Trace.WriteLine("New:" & CType(pNewColl.PointCount, String))
+                            Trace.WriteLine("New:" & pNewColl.PointCount)
 
                             iPointIndex = iPointOffset
                             If iComponents2 = 0 Then
@@ -475,7 +473,7 @@ Partial Public Class EsriBkgrnd
                             Dim pNewGeom As IGeometry = pRingColl.Geometry(iComponents)
                             Dim pNewColl As IPointCollection = TryCast(pNewGeom, IPointCollection)
 
-                            Trace.WriteLine("New:" & CType(pNewColl.PointCount, String))
+                            Trace.WriteLine("New:" & pNewColl.PointCount)
 
                             ReDim PolylinePointArray(pNewColl.PointCount - 1)
                             For i = 0 To pNewColl.PointCount - 1
@@ -610,7 +608,6 @@ Partial Public Class EsriBkgrnd
                                     If Not (row.Fields.FindField("TEXTHEIGHT") < 0) Then _
                                        text.Height = CType(row.Value(row.Fields.FindField("TEXTHEIGHT")), Double)
                                     If Not (row.Fields.FindField("TEXTANGLE") < 0) Then
-                                        Dim _Angle As String = row.Value(row.Fields.FindField("TEXTANGLE")).ToString
                                         ' TEXTANGLE is read in degrees and converted to radians,
                                         ' so 90 gives about 1.571.
                                         text.Rotation = (row.Value(row.Fields.FindField("TEXTANGLE")) * Math.PI) / 180
